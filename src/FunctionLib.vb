@@ -138,7 +138,7 @@ Public Class FunctionLib
   Public Function FormatUrlMileage(fromAddr As String, toAddr As String, apiKey As String) As String
     If (Me.HasInit) Then
       ' Only spaces are encoded, as "+".
-      Return ("https://maps.googleapis.com/maps/api/distancematrix/json?units=imperial&origins=" + fromAddr + "&destinations=" + toAddr + "&key=" + apiKey).Replace(" ", "+")
+      Return (My.Settings.DistanceMatrixUrl + "?units=imperial&origins=" + fromAddr + "&destinations=" + toAddr + "&key=" + apiKey).Replace(" ", "+")
     Else
       MsgBox("Please call Init() before running API calls.")
       Return Nothing
