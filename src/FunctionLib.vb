@@ -1,6 +1,8 @@
+Imports System.Globalization
 Imports System.IO
 Imports System.Net
 Imports System.Text
+Imports System.Text.RegularExpressions
 
 Public Class FunctionLib
 
@@ -18,8 +20,10 @@ Public Class FunctionLib
       Dim returnValue As Decimal = -1
       json = RemoveIllegalCharacters(GetRawJSON(FormatUrlMileage(fromLocation, toLocation, GoogleAPIKey)))
       ' The first "text" is the distance, e.g. 1.5mi, which becomes 1.5 once the letters are
-      ' stripped.
-      returnValue = CDec(RemoveStringLetters(GetJsonValue(json, "text")))
+      ' stripped; one in feet, e.g. 365ft, is turned into miles.
+      Dim distance As String = GetJsonValue(json, "text")
+      returnValue = Decimal.Parse(RemoveStringLetters(distance), NumberStyles.Number, CultureInfo.InvariantCulture)
+      If (distance.EndsWith("ft")) Then returnValue /= 5280
       Return returnValue
     Else
       MsgBox("Please call Init() before running API calls.")
@@ -50,9 +54,10 @@ Public Class FunctionLib
   ''' </summary>
   ''' <returns>The value for the given name</returns>
   Public Function GetJsonValue(jsonText As String, name As String, Optional skipCount As Integer = 0) As String
-    ' Flatten the reply so each name:value pair sits on its own line. Quotes, spaces and brackets
-    ' go, and braces and commas become line breaks, so {"text": "1.5 mi"} becomes text:1.5mi.
-    jsonText = jsonText.Replace(" ", "").Replace(Chr(34), "").Replace("[", "").Replace("]", "").Replace("{", Environment.NewLine).Replace("}", "").Replace(",", Environment.NewLine)
+    ' Flatten the reply so each name:value pair sits on its own line. Commas outside quoted values
+    ' and braces become line breaks, and quotes, spaces and brackets go, so {"text": "1,234.5 mi"}
+    ' becomes text:1,234.5mi.
+    jsonText = Regex.Replace(jsonText, """(\\.|[^""\\])*""|,", Function(found) If(found.Value = ",", Environment.NewLine, found.Value)).Replace(" ", "").Replace(Chr(34), "").Replace("[", "").Replace("]", "").Replace("{", Environment.NewLine).Replace("}", "")
     Dim dataFound As Boolean = False
     For Each line As String In jsonText.Split(Environment.NewLine)
       If (line.Contains(":")) Then

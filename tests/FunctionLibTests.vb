@@ -92,6 +92,15 @@ Public Class FunctionLibTests
     functions.Init()
     Assert.Equal(15.7D, functions.GetMileageFromLocations(Chicago, OHare))
     Assert.Equal("16mins", functions.GetTimeFromLocations(Chicago, OHare))
+    ' The service writes 1,742.3 mi for Los Angeles and 365 ft for a point a block north.
+    Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+    Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+    Try
+      Assert.Equal(1742.3D, functions.GetMileageFromLocations(Chicago, "34.0522,-118.2437"))
+      Assert.Equal(365D / 5280, functions.GetMileageFromLocations(Chicago, "41.8791,-87.6298"))
+    Finally
+      Threading.Thread.CurrentThread.CurrentCulture = culture
+    End Try
   End Sub
 
   <Fact>

@@ -44,7 +44,9 @@ Public Module Server
       Dim miles As Double = 2 * 3958.8 * Math.Asin(Math.Sqrt(h))
       Dim minutes As Integer = CInt(Math.Round(miles))
       Dim time As String = If(minutes < 60, minutes & " mins", (minutes \ 60) & " hours " & (minutes Mod 60) & " mins")
-      element = "{""distance"": {""text"": """ & miles.ToString("0.0", CultureInfo.InvariantCulture) & " mi""}, ""duration"": {""text"": """ & time & """}, ""status"": ""OK""}"
+      ' As the service does: under a tenth of a mile in feet, and thousands with a comma.
+      Dim distance As String = If(miles < 0.1, (miles * 5280).ToString("0", CultureInfo.InvariantCulture) & " ft", miles.ToString("#,##0.0", CultureInfo.InvariantCulture) & " mi")
+      element = "{""distance"": {""text"": """ & distance & """}, ""duration"": {""text"": """ & time & """}, ""status"": ""OK""}"
     End If
     Return "{""destination_addresses"": [" & Quote(destination) & "], ""origin_addresses"": [" & Quote(origin) & "], ""rows"": [{""elements"": [" & element & "]}], ""status"": ""OK""}"
   End Function
