@@ -115,9 +115,9 @@ Public Class FunctionLib
   ''' </summary>
   ''' <returns>A string containing no non-standard symbols</returns>
   Public Function RemoveStringSymbols(original As String) As String
-    Dim numbers As String = "~!@#$%^&*()_+`-={}|[]\:;'<>?,./ " + Chr(34)
-    For Each number As Char In numbers
-      original = original.Replace(number, "")
+    Dim symbols As String = "~!@#$%^&*()_+`-={}|[]\:;'<>?,./ " + Chr(34)
+    For Each symbol As Char In symbols
+      original = original.Replace(symbol, "")
     Next
     Return original
   End Function
